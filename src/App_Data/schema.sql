@@ -11,7 +11,6 @@ CREATE TABLE lecturas (
     HumedadCorregida REAL,
     Presion REAL
 );
-CREATE INDEX ix_lecturas ON lecturas (IdLaboratorio, TipoMonitoreo, Fecha);
 
 CREATE TABLE propiedades (
     IdPropiedad INTEGER PRIMARY KEY,
