@@ -697,6 +697,7 @@ Public Class wsmmonitoreo
 
 
         ls_Resultado = lo_wsValidaUsuario.ValidaUsuario(ls_usuario.ToLower.Trim, ls_password.Trim)
+        lo_wsValidaUsuario.Close()
         lr_Resultado.Valor = "<invalid>"
         Select Case ls_Resultado.Trim
             Case "0"
@@ -779,8 +780,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorHumidificador As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo OnOff Humidificador produccion", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorHumidificador As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo OnOff Humidificador produccion", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -813,6 +814,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el controlador automático del humidifcador de produccion"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -821,6 +823,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al controlador automatico del humidificador de produccion " + vbCrLf + _
                                 ex.Message.Trim
@@ -844,8 +847,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorHumidificador As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo OnOff Humidificador AltAlc", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorHumidificador As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo OnOff Humidificador AltAlc", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -878,6 +881,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el controlador automático del humidifcador de alto alcance"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -886,6 +890,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al controlador automatico del humidificador de alto alcance " + vbCrLf + _
                                 ex.Message.Trim
@@ -909,8 +914,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Alto Alcance", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Alto Alcance", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -943,6 +948,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con Registro automático de presion atmosferica en el laboratorio de alto alcance"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -951,6 +957,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Registro automático de presion atmosferica en el laboraorio de alto alcance " + vbCrLf + _
                                 ex.Message.Trim
@@ -974,8 +981,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Bajo Alcance", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Bajo Alcance", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1008,6 +1015,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con Registro automático de presion atmosferica en el laboratorio de bajo alcance"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1016,6 +1024,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Registro automático de presion atmosferica en el laboraorio de bajo alcance " + vbCrLf + _
                                 ex.Message.Trim
@@ -1039,8 +1048,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Producción", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorBarometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Barómetro Producción", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1073,6 +1082,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con Registro automático de presion atmosferica en el laboratorio de Producción"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1081,6 +1091,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Registro automático de presion atmosferica en el laboraorio de Producción " + vbCrLf + _
                                 ex.Message.Trim
@@ -1104,8 +1115,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Alto Alcance", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Alto Alcance", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1138,6 +1149,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el Controlador automático del higrotermometro del laboratorio de alto alcance"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1146,6 +1158,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Controlador automático del higrotermometro del laboratorio de alto alcance  " + vbCrLf + _
                                 ex.Message.Trim
@@ -1169,8 +1182,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Bajo Alcance", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Bajo Alcance", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1203,6 +1216,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el Controlador automático del higrotermometro del laboratorio de bajo alcance"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1211,6 +1225,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Controlador automático del higrotermometro del laboratorio de bajo alcance  " + vbCrLf + _
                                 ex.Message.Trim
@@ -1234,8 +1249,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Producción", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorHigrotermometro As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Higrotermómetro Producción", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1268,6 +1283,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el Controlador automático del higrotermometro del laboratorio de Producción"
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1276,6 +1292,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Controlador automático del higrotermometro del laboratorio de Producción  " + vbCrLf + _
                                 ex.Message.Trim
@@ -1299,8 +1316,8 @@ Public Class wsmmonitoreo
         Try
 
 
-            If impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
-                Dim lobj_ControladorValidacionLecturas As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Registro lecturas", "servidor-monitoreo.example")
+            If f_valida_usuario(ps_Usuario, ps_Contrasena).IsValid AndAlso impersonateValidUser("USUARIO_SERVICIO", "DOMINIO", "PASSWORD_PLACEHOLDER") Then
+                Using lobj_ControladorValidacionLecturas As ServiceProcess.ServiceController = New ServiceProcess.ServiceController("Monitoreo Registro lecturas", "servidor-monitoreo.example")
 
                 lr_ResultDt.IsValid = True
 
@@ -1333,6 +1350,7 @@ Public Class wsmmonitoreo
                     lr_ResultDt.IsValid = False
                     lr_ResultDt.Message = "false|0|Error no se pudo establecer comunicación con el Controlador automático del validador de lecturas "
                 End If
+                End Using
 
                 undoImpersonation()
             Else
@@ -1341,6 +1359,7 @@ Public Class wsmmonitoreo
 
 
         Catch ex As Exception
+            If Not impersonationContext Is Nothing Then undoImpersonation()
             lr_ResultDt.IsValid = False
             lr_ResultDt.Message = "false|0|Error intentando accesar al Controlador automático del validador de lecturas  " + vbCrLf + _
                                 ex.Message.Trim

@@ -17,5 +17,9 @@ Namespace ADirectory
             Return ps_Usuario
         End Function
 
+        ' This stand-in holds no channel, so there is nothing to close.
+        Public Sub Close()
+        End Sub
+
     End Class
 End Namespace

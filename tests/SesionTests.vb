@@ -35,16 +35,19 @@ Public Class SesionTests
 
 End Class
 
-' Mono has no Service Control Manager nor advapi32: each switch answers its own error message.
+' Mono has no Service Control Manager nor advapi32: each switch answers its own error message, once the caller's credentials pass.
 Public Class ControladorTests
 
     <Fact>
-    Public Sub CadaControlador_ContestaSuPropioMensajeDeError()
+    Public Sub CadaControlador_PideCredencialesYContestaSuPropioMensajeDeError()
         For Each ls_Controlador As String In {"HumidificadorProduccion", "HumidificadorAltoAlcance", "BarometroAltoAlcance", "BarometroBajoAlcance", "BarometroProduccion", _
                                               "HigroAltoAlcance", "HigroBajoAlcance", "HigroProduccion", "ValidacionLecturas"}
             Dim ls_Respuesta As String = Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(Llama("Controlador" + ls_Controlador, "ps_Idioma", "es", "ps_NoLog", "", _
-                                         "ps_Usuario", "", "ps_Contrasena", "", "pi_RetVal", "0", "pb_IsMovil", "false"))
+                                         "ps_Usuario", "usuario.prueba", "ps_Contrasena", "Prueba.2026", "pi_RetVal", "0", "pb_IsMovil", "false"))
             Assert.StartsWith("false|0|Error intentando accesar al ", ls_Respuesta)
+            ls_Respuesta = Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(Llama("Controlador" + ls_Controlador, "ps_Idioma", "es", "ps_NoLog", "", _
+                                         "ps_Usuario", "usuario.prueba", "ps_Contrasena", "otra", "pi_RetVal", "1", "pb_IsMovil", "false"))
+            Assert.StartsWith("false|0|Permiso denegado", ls_Respuesta)
         Next
     End Sub
 
