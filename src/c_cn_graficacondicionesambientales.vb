@@ -257,12 +257,12 @@ Namespace wsm_cn_graficacondicionesambientales
             Return lr_ResultDt
         End Function
 
-        ' Fecha yyyy-MM-dd con hora HH:mm:ss opcional; sin hora se toma ps_HoraSinHora.
-        Private Function f_Fecha(ByVal ps_Fecha As String, ByVal ps_HoraSinHora As String) As String
+        ' Fecha yyyy-MM-dd con hora HH:mm:ss opcional; sin hora se toma ps_HoraPorOmision.
+        Private Function f_Fecha(ByVal ps_Fecha As String, ByVal ps_HoraPorOmision As String) As String
             Dim ld_Fecha As DateTime
 
             If DateTime.TryParseExact(ps_Fecha.Trim, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, ld_Fecha) Then
-                Return ld_Fecha.ToString("yyyy-MM-dd ") + ps_HoraSinHora
+                Return ld_Fecha.ToString("yyyy-MM-dd ") + ps_HoraPorOmision
             End If
             If DateTime.TryParseExact(ps_Fecha.Trim, "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, ld_Fecha) Then
                 Return ld_Fecha.ToString("yyyy-MM-dd HH:mm:ss")
