@@ -1,6 +1,6 @@
 Imports Xunit
 
-' Readings, statistics, limits, out-of-limit readings and notifications. Each test owns its laboratory (101 to 112).
+' Readings, statistics, limits, out-of-limit readings and notifications. Each test owns its laboratory (101 to 111).
 ' 2026-03-02 is a Monday; working hours in Web.config run from 08:00 to 18:00.
 Public Class LecturasTests
 
